@@ -5,6 +5,7 @@ Imports DYMO.Label.Framework
 Module BTCore
     Public cCNN As clsCNN
     Public cINI As New clsIni
+    Public cFrmBTErr As New frmBTErr
 
     Public Sub dbglog(ByVal pText As String)
         FileOpen(99, IO.Path.Combine(Application.CommonAppDataPath, "dbglog.txt"), OpenMode.Append)

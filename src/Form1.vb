@@ -1,0 +1,13 @@
+''' <summary>
+''' The main form: loads the settings file beside the program and opens the database connection,
+''' with this form as the container of the connection banner.
+''' </summary>
+Public Class Form1
+    Inherits Form
+
+    Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        cINI.LoadFile(Application.StartupPath & "\PelsaTix.ini", True)
+        cCNN = New clsCNN(cINI.Find("Database", "ConnectionString"), Me)
+    End Sub
+
+End Class
