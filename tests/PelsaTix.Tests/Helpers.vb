@@ -1,0 +1,78 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The SQL Server stand-in from stubs/ as its own process, on a free port with a fresh SQLite file.
+''' </summary>
+Public Class StandIn
+    Implements IDisposable
+    Public Port As Integer
+    Public DbFile As String = Path.GetTempFileName()
+    Private gProcess As Process
+
+    Public Sub New(Optional ByVal pStart As Boolean = True)
+        Dim lListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        lListener.Start()
+        Port = CType(lListener.LocalEndpoint, Net.IPEndPoint).Port
+        lListener.Stop()
+        If pStart Then Start()
+    End Sub
+
+    Public ReadOnly Property ConnectionString As String
+        Get
+            Return "Data Source=127.0.0.1," & Port & ";User ID=sa;Password=test;Connect Timeout=3"
+        End Get
+    End Property
+
+    Public Sub Start()
+        Dim lInfo As New ProcessStartInfo("mono", """" & AppDomain.CurrentDomain.BaseDirectory & "TdsServer.exe"" " & Port & " """ & DbFile & """")
+        lInfo.UseShellExecute = False
+        lInfo.RedirectStandardOutput = True
+        gProcess = Process.Start(lInfo)
+        ' Its first line is written once it listens.
+        gProcess.StandardOutput.ReadLine()
+    End Sub
+
+    Public Sub [Stop]()
+        gProcess.Kill()
+        gProcess.WaitForExit()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If gProcess IsNot Nothing AndAlso Not gProcess.HasExited Then [Stop]()
+        File.Delete(DbFile)
+    End Sub
+End Class
+
+Module Helpers
+    ''' <summary>
+    ''' Gives this thread a fresh error dialog and answers it, each time it shows, with the next
+    ''' answer: Retry when True, else Cancel. pOnShow runs before each answer. Returns the texts shown.
+    ''' </summary>
+    Function AnswerErrorDialog(ByVal pRetry As Boolean(), Optional ByVal pOnShow As Action = Nothing) As List(Of String)
+        Dim lShown As New List(Of String)
+        Dim lTimer As New Timer With {.Interval = 100}
+
+        cFrmBTErr = New frmBTErr
+        AddHandler lTimer.Tick,
+            Sub()
+                If Not cFrmBTErr.Visible Then Exit Sub
+                lShown.Add(cFrmBTErr.lblText.Text)
+                If lShown.Count = pRetry.Length Then lTimer.Stop()
+                If pOnShow IsNot Nothing Then pOnShow()
+                If pRetry(lShown.Count - 1) Then cFrmBTErr.cmdRetry.PerformClick() Else cFrmBTErr.cmdCancel.PerformClick()
+            End Sub
+        lTimer.Start()
+        Return lShown
+    End Function
+
+    ''' <summary>
+    ''' Runs pAction as the program's UI thread on a thread of its own, where a Cancel's ExitThread
+    ''' ends only that thread, and waits for it to end.
+    ''' </summary>
+    Function RunAsProgram(ByVal pAction As Action) As Boolean
+        Dim lThread As New Threading.Thread(Sub() pAction())
+        lThread.SetApartmentState(Threading.ApartmentState.STA)
+        lThread.Start()
+        Return lThread.Join(60000)
+    End Function
+End Module
