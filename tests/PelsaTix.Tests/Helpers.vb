@@ -19,12 +19,12 @@ Public Class StandIn
 
     Public ReadOnly Property ConnectionString As String
         Get
-            Return "Data Source=127.0.0.1," & Port & ";User ID=sa;Password=test;Connect Timeout=3"
+            Return "Data Source=127.0.0.1," & Port & ";User ID=sa;Password=test;Connect Timeout=3;Pooling=false"
         End Get
     End Property
 
     Public Sub Start()
-        Dim lInfo As New ProcessStartInfo("mono", """" & AppDomain.CurrentDomain.BaseDirectory & "TdsServer.exe"" " & Port & " """ & DbFile & """")
+        Dim lInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TdsServer.exe") & """ " & Port & " """ & DbFile & """")
         lInfo.UseShellExecute = False
         lInfo.RedirectStandardOutput = True
         gProcess = Process.Start(lInfo)
@@ -66,11 +66,14 @@ Module Helpers
     End Function
 
     ''' <summary>
-    ''' Runs pAction as the program's UI thread on a thread of its own, where a Cancel's ExitThread
-    ''' ends only that thread, and waits for it to end.
+    ''' Runs pForm as the main form of the program on a thread of its own, after pStart, and tells
+    ''' whether its message loop ended, as a Cancel's ExitThread ends it, within a minute.
     ''' </summary>
-    Function RunAsProgram(ByVal pAction As Action) As Boolean
-        Dim lThread As New Threading.Thread(Sub() pAction())
+    Function RunAsProgram(ByVal pForm As Form, ByVal pStart As Action) As Boolean
+        Dim lThread As New Threading.Thread(Sub()
+                                               pStart()
+                                               Application.Run(pForm)
+                                           End Sub)
         lThread.SetApartmentState(Threading.ApartmentState.STA)
         lThread.Start()
         Return lThread.Join(60000)

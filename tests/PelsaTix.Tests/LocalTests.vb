@@ -82,10 +82,7 @@ Public Class LocalTests
         File.WriteAllText(lIni, "[Database]" & vbLf & "ConnectionString=" & lServer.ConnectionString & vbLf)
 
         ' Retry tries again; Cancel ends the program's message loop, so Application.Run returns.
-        Assert.True(RunAsProgram(Sub()
-                                     lShown = AnswerErrorDialog({True, False})
-                                     Application.Run(New Form1)
-                                 End Sub))
+        Assert.True(RunAsProgram(New Form1, Sub() lShown = AnswerErrorDialog({True, False})))
         File.Delete(lIni)
         Assert.Equal(2, lShown.Count)
         Assert.StartsWith("clsCNN:New", lShown(1))
