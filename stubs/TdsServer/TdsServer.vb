@@ -119,7 +119,8 @@ Module TdsServer
     End Sub
 
     ''' <summary>
-    ''' Reads one RPC parameter value: INTN, FLTN, BITN or NVARCHAR, as SqlClient sends them.
+    ''' Reads one RPC parameter value of the types that WriteResult gives to columns: INTN (int and
+    ''' bigint), FLTN (float), BITN and NVARCHAR, as SqlClient sends them.
     ''' </summary>
     Function ReadValue(ByVal r As BinaryReader) As Object
         Dim lType As Byte = r.ReadByte()
@@ -148,12 +149,8 @@ Module TdsServer
         If lLen = 0 Then Return DBNull.Value
         Dim b As Byte() = r.ReadBytes(lLen)
         If lType = &H68 Then Return b(0) <> 0
-        If lType = &H6D Then Return If(lLen = 8, BitConverter.ToDouble(b, 0), BitConverter.ToSingle(b, 0))
-        Select Case lLen
-            Case 1 : Return b(0)
-            Case 2 : Return BitConverter.ToInt16(b, 0)
-            Case 4 : Return BitConverter.ToInt32(b, 0)
-        End Select
+        If lType = &H6D Then Return BitConverter.ToDouble(b, 0)
+        If lLen = 4 Then Return BitConverter.ToInt32(b, 0)
         Return BitConverter.ToInt64(b, 0)
     End Function
 
