@@ -81,11 +81,13 @@ Module TdsServer
     Function ReadMessage(ByVal pStream As Stream, ByRef pType As Byte) As Byte()
         Dim lBody As New MemoryStream
         Dim lHeader As Byte()
+        Dim lLength As Integer
 
         Do
             lHeader = ReadBytes(pStream, 8)
             pType = lHeader(0)
-            lBody.Write(ReadBytes(pStream, lHeader(2) * 256 + lHeader(3) - 8), 0, lHeader(2) * 256 + lHeader(3) - 8)
+            lLength = lHeader(2) * 256 + lHeader(3) - 8
+            lBody.Write(ReadBytes(pStream, lLength), 0, lLength)
         Loop Until (lHeader(1) And 1) = 1
         Return lBody.ToArray()
     End Function

@@ -4,11 +4,11 @@
 Public Class BannerTests
     Implements IDisposable
     Private gServer As New StandIn
-    Private gIni As String = Path.Combine(Application.StartupPath, "PelsaTix.ini")
+    Private gIni As String
     Private gForm As New Form1
 
     Public Sub New()
-        File.WriteAllText(gIni, "[Database]" & vbLf & "ConnectionString=" & gServer.ConnectionString & vbLf)
+        gIni = gServer.WriteSettings()
         gForm.Show()
     End Sub
 

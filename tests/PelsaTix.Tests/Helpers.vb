@@ -23,6 +23,16 @@ Public Class StandIn
         End Get
     End Property
 
+    ''' <summary>
+    ''' Writes the program's settings file, beside the test host, pointing at this stand-in, and
+    ''' returns its path.
+    ''' </summary>
+    Public Function WriteSettings() As String
+        Dim lIni As String = Path.Combine(Application.StartupPath, "PelsaTix.ini")
+        File.WriteAllText(lIni, "[Database]" & vbLf & "ConnectionString=" & ConnectionString & vbLf)
+        Return lIni
+    End Function
+
     Public Sub Start()
         Dim lInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TdsServer.exe") & """ " & Port & " """ & DbFile & """")
         lInfo.UseShellExecute = False

@@ -76,10 +76,9 @@ Public Class LocalTests
     End Sub
 
     <Fact> Sub Start_FailedConnectionGoesToErrorDialog()
-        Dim lIni As String = Path.Combine(Application.StartupPath, "PelsaTix.ini")
         Dim lServer As New StandIn(False)
+        Dim lIni As String = lServer.WriteSettings()
         Dim lShown As List(Of String) = Nothing
-        File.WriteAllText(lIni, "[Database]" & vbLf & "ConnectionString=" & lServer.ConnectionString & vbLf)
 
         ' Retry tries again; Cancel ends the program's message loop, so Application.Run returns.
         Assert.True(RunAsProgram(New Form1, Sub() lShown = AnswerErrorDialog({True, False})))
