@@ -73,7 +73,7 @@ Public Class clsConfiguration
             lNodeList = lXMLdocument.GetElementsByTagName("Configuration")
             ' Without a Configuration element the failure is caught and the error string
             ' returned.
-            Dim memStream As Stream = New MemoryStream(System.Text.Encoding.Default.GetBytes(lNodeList(0).OuterXml))
+            Dim memStream As Stream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(lNodeList(0).OuterXml))
             Dim objXs As New XmlSerializer(lConfiguration.GetType)
 
             lConfiguration = CType(objXs.Deserialize(memStream), PelsaTix.Config.Configuration)

@@ -291,9 +291,10 @@ Public Class clsIni
         Exit Function
 
 Ini_Error:
-        ' With Create, the current entries are written out to make the file, and Resume retries
-        ' the open.
+        ' With Create, the current entries are written out once to make the file, and Resume
+        ' retries the open.
         If Create = True Then
+            Create = False
             Save(pFileName)
             Resume
         End If
@@ -301,6 +302,17 @@ Ini_Error:
         Exit Function
 
 Err_LoadFile:
+        cFrmBTErr.pProc = "clsIni:LoadFile"
+        cFrmBTErr.ErrorEvent("", 6, "", "", "", 0, "")
+
+        If cFrmBTErr.flgRetry Then
+            Resume
+        Else
+            ' File number 99 is freed for later loads and saves.
+            FileClose(99)
+            Application.ExitThread()
+            Exit Function
+        End If
     End Function
 
 
@@ -740,6 +752,7 @@ Public Class clsRetry
     Private Sub gCmd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles gCmd.Click
         ' A manual retry starts counting again, so the next wait is the short one.
         gRetryCount = 1
+        gTimNetworkUP.Enabled = False
         CNN_Retry()
     End Sub
 

@@ -24,6 +24,20 @@ Public Class LocalTests
         Assert.False(lCopy.Delete("Database", "Timeout"))
         Assert.Equal("NOT FOUND", lCopy.Find("Database", "Timeout"))
         Assert.Equal("Office", lCopy.Find("Print", "Printer"))
+
+        ' More entries than slots: the error dialog, and on Cancel the file is free for the next load.
+        Dim lLarge As String = Path.GetTempFileName()
+        File.WriteAllLines(lLarge, Enumerable.Range(1, 600).Select(Function(i) "Key" & i & "=" & i))
+        Dim lShown As List(Of String) = Nothing
+        Dim lReloaded As Boolean
+        Assert.True(RunOnThread(Sub()
+                                    lShown = AnswerErrorDialog({False})
+                                    lCopy.LoadFile(lLarge)
+                                    lReloaded = lCopy.LoadFile(lFile)
+                                End Sub))
+        Assert.StartsWith("clsIni:LoadFile", lShown.Single())
+        Assert.True(lReloaded)
+        File.Delete(lLarge)
         File.Delete(lFile)
     End Sub
 
@@ -35,6 +49,16 @@ Public Class LocalTests
         Assert.False(lIni.LoadFile("<WinDir>New.ini"))
         Assert.True(lIni.LoadFile("<WinDir>New.ini", True))
         Assert.True(File.Exists(Path.Combine(lDir, "New.ini")))
+
+        ' In a folder that isn't there, Save's error dialog; on Cancel the load fails and ends.
+        Dim lShown As List(Of String) = Nothing
+        Dim lLoaded As Boolean = True
+        Assert.True(RunOnThread(Sub()
+                                    lShown = AnswerErrorDialog({False})
+                                    lLoaded = lIni.LoadFile("<WinDir>Missing\New.ini", True)
+                                End Sub))
+        Assert.StartsWith("clsIni:Save", lShown.Single())
+        Assert.False(lLoaded)
         Directory.Delete(lDir, True)
     End Sub
 
