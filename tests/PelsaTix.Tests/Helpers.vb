@@ -83,18 +83,8 @@ Module Helpers
         Dim lThread As New Threading.Thread(Sub()
                                                pStart()
                                                Application.Run(pForm)
-                                           End Sub)
+                                           End Sub) With {.IsBackground = True}
         lThread.SetApartmentState(Threading.ApartmentState.STA)
-        lThread.Start()
-        Return lThread.Join(60000)
-    End Function
-
-    ''' <summary>
-    ''' Runs pAction on a thread of its own, so that a Cancel's ExitThread leaves the test's thread
-    ''' alone, and tells whether it ended within a minute.
-    ''' </summary>
-    Function RunOnThread(ByVal pAction As Threading.ThreadStart) As Boolean
-        Dim lThread As New Threading.Thread(pAction) With {.IsBackground = True}
         lThread.Start()
         Return lThread.Join(60000)
     End Function

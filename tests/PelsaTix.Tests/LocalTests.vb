@@ -30,11 +30,12 @@ Public Class LocalTests
         File.WriteAllLines(lLarge, Enumerable.Range(1, 600).Select(Function(i) "Key" & i & "=" & i))
         Dim lShown As List(Of String) = Nothing
         Dim lReloaded As Boolean
-        Assert.True(RunOnThread(Sub()
-                                    lShown = AnswerErrorDialog({False})
-                                    lCopy.LoadFile(lLarge)
-                                    lReloaded = lCopy.LoadFile(lFile)
-                                End Sub))
+        Dim lForm As New Form
+        AddHandler lForm.Load, Sub()
+                                   lCopy.LoadFile(lLarge)
+                                   lReloaded = lCopy.LoadFile(lFile)
+                               End Sub
+        Assert.True(RunAsProgram(lForm, Sub() lShown = AnswerErrorDialog({False})))
         Assert.StartsWith("clsIni:LoadFile", lShown.Single())
         Assert.True(lReloaded)
         File.Delete(lLarge)
@@ -53,10 +54,9 @@ Public Class LocalTests
         ' In a folder that isn't there, Save's error dialog; on Cancel the load fails and ends.
         Dim lShown As List(Of String) = Nothing
         Dim lLoaded As Boolean = True
-        Assert.True(RunOnThread(Sub()
-                                    lShown = AnswerErrorDialog({False})
-                                    lLoaded = lIni.LoadFile("<WinDir>Missing\New.ini", True)
-                                End Sub))
+        Dim lForm As New Form
+        AddHandler lForm.Load, Sub() lLoaded = lIni.LoadFile("<WinDir>Missing\New.ini", True)
+        Assert.True(RunAsProgram(lForm, Sub() lShown = AnswerErrorDialog({False})))
         Assert.StartsWith("clsIni:Save", lShown.Single())
         Assert.False(lLoaded)
         Directory.Delete(lDir, True)
