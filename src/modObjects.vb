@@ -782,7 +782,7 @@ Public Class clsRetry
         Try
             gSQLCNN.Open()
             ' Hiding the banner also lets Show reset the attempt count on the next outage.
-            gPic.Visible = 0
+            gPic.Visible = False
             ' Setting this flag releases the wait loop in clsDataSet.Row_Get.
             flgOK = True
         Catch
@@ -811,7 +811,7 @@ Public Class clsRetry
         flgOK = False
         ' The count resets only when the banner was hidden, so repeated calls during one outage
         ' keep counting.
-        If gPic.Visible = 0 Then gRetryCount = 1
+        If gPic.Visible = False Then gRetryCount = 1
         gPic.Visible = True
         gTimNetworkUP.Enabled = True
 
