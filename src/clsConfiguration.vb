@@ -19,7 +19,7 @@ Public Class clsConfiguration
             lSerializer.Serialize(lWriter, Me)
             lXMLDoc.LoadXml(lWriter.ToString)
 
-            lXMLString = lXMLDoc.InnerXml.ToString
+            lXMLString = lXMLDoc.InnerXml
             ' Stripping the declaration and namespace and renaming the root lets Deserialize
             ' find a Configuration element.
             lXMLString = lXMLString.Replace("<?xml version=""1.0"" encoding=""utf-16""?>", "").Trim
