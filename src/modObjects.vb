@@ -513,7 +513,7 @@ Err_Find:
         Dim x As Integer
         Dim Section As String
 
-        On Error GoTo Err_Find
+        On Error GoTo Err_Save
 
         If pFileName = "" Then
             pFileName = gCurrentIni
@@ -533,7 +533,7 @@ Err_Find:
         FileClose(99)
 
         Exit Sub
-Err_Find:
+Err_Save:
         cFrmBTErr.pProc = "clsIni:Save"
         cFrmBTErr.ErrorEvent("", 6, "", "", "", 0, "")
 
@@ -757,12 +757,12 @@ Public Class clsRetry
     End Sub
 
     Private Sub gTimNetworkUP_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles gTimNetworkUP.Tick
-        Dim flgOK As Boolean
+        Dim flgNetworkUP As Boolean
         ' The timer is stopped first so that DoEvents in CNN_Retry cannot deliver another tick
         ' while an open is in progress.
         gTimNetworkUP.Enabled = False
-        flgOK = System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable()
-        If flgOK = True Then
+        flgNetworkUP = System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable()
+        If flgNetworkUP = True Then
             CNN_Retry()
 
         Else
